@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On 
 
 Imports System.Runtime.Serialization
-Imports SPIEnumerations
+Imports ZendaTec.MELRADEXEnumerations
 Imports System.Text
 
 ''' <summary>

@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System
 Imports System.Runtime.Serialization
-Imports SPIStdBaseLib
+Imports MELRADEXStdBaseLib
 
 ''' <summary>
 ''' An DeltaRequest allow one object to request signature information from another object.

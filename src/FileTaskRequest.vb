@@ -612,7 +612,7 @@ Public Class FileTaskRequest
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function ToString(DetailLevel As LogDetailLevels) As String
+    Public Overloads Function ToString(DetailLevel As LogDetailLevels) As String
         Dim result As New StringBuilder(4096)
         With result
             .Append("FileTaskRequest ")

@@ -634,7 +634,7 @@ End Class
     Public Overrides Function ToString() As String
         Return ToString(0, 0)
     End Function
-    Public Function ToString(ByVal Indent As Integer, _
+    Public Overloads Function ToString(ByVal Indent As Integer, _
         Optional DetailLevel As LogDetailLevels = LogDetailLevels.None) As String
 
         Dim sIndent As String = ""

@@ -749,7 +749,7 @@ Public Class PublisherInfo
                 .Append(Environment.NewLine)
                 .Append(Environment.NewLine)
                 .AppendFormat("QueuedForRetry: ({0:n0} items)", QueuedForRetry.Count)
-                For Each Str In QueuedForRetry
+                For Each Str As String In QueuedForRetry
                     .Append(Environment.NewLine)
                     .Append(Str)
                 Next

@@ -1,6 +1,6 @@
 Imports System.IO
 Imports System.Runtime.Serialization
-Imports SPIStdBaseLib
+Imports MELRADEXStdBaseLib
 
 ''' <summary>
 ''' The SPIFileUtility class is a structure that represents the operations that may be performed

@@ -1,8 +1,8 @@
 Imports System
 Imports System.Runtime.Serialization
 Imports System.Text
-Imports SPIStdBaseLib
-Imports SPIStdEnumLib
+Imports MELRADEXStdBaseLib
+Imports MELRADEXStdEnumLib
 
 ''' <summary>
 ''' This object is required by the SPI code for finding file names and properties on the local machine.

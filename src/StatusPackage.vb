@@ -211,7 +211,7 @@ Imports System.Runtime.Serialization
                 .Append(vbCrLf)
                 .AppendFormat("LockStatusList: ({0:n0} items)", LockStatusList.Count())
                 Dim AddSep As Boolean = True
-                For Each lock In LockStatusList.Values
+                For Each lock As LockStatus In LockStatusList.Values
                     If Not AddSep Then
                         .Append(vbCrLf)
                     Else
