@@ -15,6 +15,17 @@ Public Module Samples
         End Using
     End Function
 
+    ''' <summary>
+    ''' The DataContractSerializer text of Item, to compare what two messages carry.
+    ''' </summary>
+    Public Function Xml(Of T)(ByVal Item As T) As String
+        Dim Ser As New DataContractSerializer(GetType(T))
+        Using ms As New MemoryStream
+            Ser.WriteObject(ms, Item)
+            Return System.Text.Encoding.UTF8.GetString(ms.ToArray)
+        End Using
+    End Function
+
     Public Function ViaProtoBuf(Of T)(ByVal Item As T) As T
         Dim Envelope As New MELRADEXSerialized
         Envelope.SerializeObjectWithProtoBuf(Item)

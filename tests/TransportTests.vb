@@ -1,19 +1,8 @@
-Imports System.IO
-Imports System.Runtime.Serialization
-Imports System.Text
 Imports MELRADEXLicenseLib
 Imports MELRADEXStdEnumLib
 Imports Xunit
 
 Public Class TransportTests
-    Private Shared Function Xml(Of T)(ByVal Item As T) As String
-        Dim Ser As New DataContractSerializer(GetType(T))
-        Using ms As New MemoryStream
-            Ser.WriteObject(ms, Item)
-            Return Encoding.UTF8.GetString(ms.ToArray)
-        End Using
-    End Function
-
     Private Shared Sub AssertDataContractKeeps(Of T)(ByVal Item As T, ParamArray Values As String())
         Dim Sent As String = Xml(Item)
         Assert.Equal(Sent, Xml(ViaDataContract(Item)))
