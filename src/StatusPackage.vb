@@ -491,10 +491,10 @@ Imports System.Runtime.Serialization
                     ItemSize = 0   'Turn into a counter for the total accepted size
                     Dim NumAccepted As Integer = 0
                     For i As Integer = 0 To UBound(Me.LockStatuses)
-                        ItemSize += Me.LockStatuses(i).ClassSize
                         ' Stops at the first lock that does not fit, so the accepted locks are
                         ' always a leading run and their order is kept across chunks.
-                        If ItemSize > BytesAvail Then Exit For
+                        If ItemSize + Me.LockStatuses(i).ClassSize > BytesAvail Then Exit For
+                        ItemSize += Me.LockStatuses(i).ClassSize
                         NumAccepted += 1
                     Next
                     If NumAccepted > 0 Then
