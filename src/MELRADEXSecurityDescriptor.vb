@@ -201,9 +201,9 @@ Public Class MELRADEXSecurityDescriptor
     ''' <summary>
     ''' The result defaults to False, so every Exit Function without an assignment reports a
     ''' difference. Matching is two-way membership: each non-inherited ACE of one list must have
-    ''' a partner in the other with equal AceFlags, AceType, PropagationFlags, AuditFlags and
-    ''' SID. Order and counts are not compared, so source [A, A] against destination [A] is
-    ''' equal, and so is [A, B] against [B, A].
+    ''' a partner in the other with equal AceFlags, AceType, AccessMask, PropagationFlags,
+    ''' AuditFlags and SID. Order and counts are not compared, so source [A, A] against
+    ''' destination [A] is equal, and so is [A, B] against [B, A].
     ''' </summary>
     Private Function CompareACL(ByVal pACL1 As CommonAcl, ByVal pACL2 As CommonAcl) As Boolean
         ' Compare two ACLs (Dacl or Sacl).  Return True if they are the same, False if we detect any differences.
@@ -250,6 +250,7 @@ Public Class MELRADEXSecurityDescriptor
                     ' ContainerInherit, counts as a different entry.
                     If (ace1.AceFlags = ace2.AceFlags) AndAlso
                        (ace1.AceType = ace2.AceType) AndAlso
+                       (ace1.AccessMask = ace2.AccessMask) AndAlso
                        (ace1.PropagationFlags = ace2.PropagationFlags) AndAlso
                        (ace1.AuditFlags = ace2.AuditFlags) AndAlso
                        (ace1.SecurityIdentifier.Value = ace2.SecurityIdentifier.Value) Then
@@ -277,6 +278,7 @@ Public Class MELRADEXSecurityDescriptor
 
                     If (ace2.AceFlags = ace1.AceFlags) AndAlso
                        (ace2.AceType = ace1.AceType) AndAlso
+                       (ace2.AccessMask = ace1.AccessMask) AndAlso
                        (ace2.PropagationFlags = ace1.PropagationFlags) AndAlso
                        (ace2.AuditFlags = ace1.AuditFlags) AndAlso
                        (ace2.SecurityIdentifier.Value = ace1.SecurityIdentifier.Value) Then
