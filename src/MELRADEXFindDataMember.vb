@@ -239,9 +239,9 @@ Public Class MELRADEXFindDataMember
    End Sub
 
    Private Sub FixTimeZone()
-      m_LastWriteTime = CLng(m_LastWriteTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000)
-      m_CreationTime = CLng(m_CreationTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000)
-      m_LastAccessTime = CLng(m_LastAccessTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000)
+      m_LastWriteTime = m_LastWriteTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
+      m_CreationTime = m_CreationTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
+      m_LastAccessTime = m_LastAccessTime - System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
    End Sub
 
    Public ReadOnly Property ClassSize() As Integer
