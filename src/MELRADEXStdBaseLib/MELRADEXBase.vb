@@ -58,6 +58,8 @@ Namespace Global.MELRADEXStdBaseLib
 
         ''' <summary>
         ''' Formats a byte count in KB, MB, GB or TB with two decimals, e.g. 1536 gives "1.50 KB".
+        ''' ShowBytes adds the exact count, DecimalUnits steps by 1000 instead of 1024, and
+        ''' WholeNumbers drops the decimals.
         ''' </summary>
         Public Shared Function FormatByteCount(ByVal ByteCount As Long, ByVal ShowBytes As Boolean,
                                                ByVal DecimalUnits As Boolean, ByVal WholeNumbers As Boolean) As String
