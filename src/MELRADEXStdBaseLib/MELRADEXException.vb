@@ -5,8 +5,8 @@ Namespace Global.MELRADEXStdBaseLib
     Public Class MELRADEXException
         Inherits Exception
 
-        Public Sub New(ByVal Message As String, Optional ByVal InnerException As Exception = Nothing)
-            MyBase.New(Message, InnerException)
+        Public Sub New(ByVal Message As String)
+            MyBase.New(Message)
         End Sub
 
         Public Function Clone() As MELRADEXException
