@@ -1,5 +1,3 @@
-Imports System.Text
-
 Namespace Global.MELRADEXStdBaseLib
     ''' <summary>
     ''' Shared dates, file-time limits, formatting helpers and ids used by the message classes.
@@ -97,11 +95,7 @@ Namespace Global.MELRADEXStdBaseLib
         ''' Two upper-case hex digits per byte, with no separator: {10, 255} gives "0AFF".
         ''' </summary>
         Public Shared Function DisplayHexFromBytes(ByVal Bytes As Byte()) As String
-            Dim Text As New StringBuilder(Bytes.Length * 2)
-            For Each B As Byte In Bytes
-                Text.Append(B.ToString("X2"))
-            Next
-            Return Text.ToString
+            Return BitConverter.ToString(Bytes).Replace("-", "")
         End Function
 
     End Class
