@@ -1,6 +1,11 @@
 Imports System.IO
 Imports System.Runtime.Serialization
 Imports MELRADEXStdEnumLib
+Imports Xunit
+
+' SharedHelper.TraceSerializedSizes is process-wide and one test switches it on, so tests that
+' read ToString must not run beside it.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Messages filled the way a service fills them, and the two ways they travel.
