@@ -71,9 +71,9 @@ Public Class ActionPath
       None = &H0
       IsEFS = &H1
       IsDeltas = &H2
-      IsCompressed = &H3
+      IsCompressed = &H8
       IsArchive = &H4
-      IsSlow = &H5
+      IsSlow = &H10
    End Enum
 
    ''' <summary>

@@ -384,6 +384,9 @@ Imports MELRADEXStdBaseLib.MELRADEXBase
             If Me.JobStatistics IsNot Nothing Then
                 .JobStatistics = Me.JobStatistics.Clone()
             End If
+            If Me.RuleSetIds IsNot Nothing Then
+                .RuleSetIds = New List(Of Guid)(Me.RuleSetIds)
+            End If
         End With
 
         Return c

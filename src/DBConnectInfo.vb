@@ -91,7 +91,7 @@ Imports System.Text
             ReDim dbg.PermissionsGranted(UBound(Me.PermissionsGroups))
             Array.Copy(Me.PermissionsGroups, dbg.PermissionsGroups, Me.PermissionsGroups.Length)
             If Me.PermissionsGranted IsNot Nothing Then
-                For n As Integer = 0 To Me.PermissionsGranted.Length - 1
+                For n As Integer = 0 To Math.Min(Me.PermissionsGranted.Length, dbg.PermissionsGranted.Length) - 1
                     dbg.PermissionsGranted(n) = Me.PermissionsGranted(n)
                 Next
             End If

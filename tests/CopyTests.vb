@@ -110,7 +110,7 @@ Public Class CopyTests
         Sent.ActionPaths(1).VolumeKey = "vol1"
         Sent.ActionPaths(1).USN = 99
         Sent.ActionPaths(1).FileHistoryRow = "hist"
-        Sent.ActionPaths(1).DestinationTypeFlag = ActionPath.DestinationTypeFlags.IsEFS
+        Sent.ActionPaths(1).DestinationTypeFlag = ActionPath.DestinationTypeFlags.IsCompressed
 
         Dim Got As FileTaskRequest = ViaDataContract(Sent)
         Assert.Equal(0, Got.IdxRel)
@@ -128,7 +128,8 @@ Public Class CopyTests
         GotPath.MergeUnSerializedMembers(Sent.ActionPaths(1))
         Assert.Equal("VOL1", GotPath.VolumeKey)
         Assert.Equal(99, GotPath.USN)
-        Assert.Equal(ActionPath.DestinationTypeFlags.IsEFS, GotPath.DestinationTypeFlag)
+        Assert.Equal(ActionPath.DestinationTypeFlags.IsCompressed, GotPath.DestinationTypeFlag)
+        Assert.False(GotPath.DestinationTypeFlag.HasFlag(ActionPath.DestinationTypeFlags.IsEFS))
         Assert.Equal("own", GotPath.FileHistoryRow)
 
         Dim PathCopy As ActionPath = Sent.ActionPaths(1).Clone()
@@ -166,8 +167,8 @@ Public Class MessageCopyTests
         CmdCopy.RequestTrace.RequestId = Cmd.RequestTrace.RequestId
         AssertCopied(Cmd, CmdCopy)
         AssertOwn(Cmd.RequestTrace, CmdCopy.RequestTrace, Cmd.FileVerisons(0), CmdCopy.FileVerisons(0), Cmd.ExData, CmdCopy.ExData, Cmd.LogRecords(0), CmdCopy.LogRecords(0),
-                  Cmd.StatusAlertQuery.AlertTypes, CmdCopy.StatusAlertQuery.AlertTypes, Cmd.StatusAlerts(0), CmdCopy.StatusAlerts(0), Cmd.JobStatistics, CmdCopy.JobStatistics)
-        Assert.Same(Cmd.RuleSetIds, CmdCopy.RuleSetIds)
+                  Cmd.StatusAlertQuery.AlertTypes, CmdCopy.StatusAlertQuery.AlertTypes, Cmd.StatusAlerts(0), CmdCopy.StatusAlerts(0), Cmd.JobStatistics, CmdCopy.JobStatistics,
+                  Cmd.RuleSetIds, CmdCopy.RuleSetIds)
 
         Dim Package As StatusPackage = NewPackage()
         Dim Pub As New PublisherInfo With {.RequestId = Guid.NewGuid, .DBConnectInfo = Package.DBConnectInfo, .JobStatus = Package.JobStatus, .JobStatistics = Package.JobStatistics,
@@ -232,6 +233,8 @@ Public Class MessageCopyTests
         AssertOwn(Query.AlertTypes, Query.Clone.AlertTypes)
         AssertOwn(Package.DBConnectInfo.PermissionsGroups, Package.DBConnectInfo.Clone.PermissionsGroups, Package.DBConnectInfo.PermissionsGranted, Package.DBConnectInfo.Clone.PermissionsGranted,
                   Package.JobStatus.ParentFolderNames, Package.JobStatus.Clone.ParentFolderNames)
+        Package.DBConnectInfo.PermissionsGranted = {MELRADEXEnumerations.PermissionGrantedFlags.AllowRead, MELRADEXEnumerations.PermissionGrantedFlags.AllowRead}
+        Assert.Equal({MELRADEXEnumerations.PermissionGrantedFlags.AllowRead}, Package.DBConnectInfo.Clone.PermissionsGranted)
         Dim Request As FileTaskRequest = NewRequest()
         AssertOwn(Request.PathRequest.FilePathInfo, Request.PathRequest.Clone.FilePathInfo, Request.FileUtility.HashValue, Request.FileUtility.Clone.HashValue,
                   Request.DeltaRequest.Needs, Request.DeltaRequest.Clone.Needs)
