@@ -356,8 +356,8 @@ Public Class SPIFindData
         Dim sbBuff As New StringBuilder()
 
         With sbBuff
-            ' Appending "" prints an unset FullPath as empty text.
-            .AppendFormat("SPIFindData SearchPath={0}", Me.SearchPath.FullPath + "")
+            ' Appending "" prints an unset SearchPath or FullPath as empty text.
+            .AppendFormat("SPIFindData SearchPath={0}", Me.SearchPath?.FullPath + "")
             .Append(Environment.NewLine)
             .AppendFormat("    RequestType={0}", Me.RequestType.ToString)
             .AppendFormat(", Flags={0}", Me.Flags.ToString)

@@ -66,6 +66,7 @@ Public Class TraceTests
 
         Assert.Contains("HashValue=0AFF" & Environment.NewLine, New SPIFileUtility With {.HashValue = {10, 255}}.ToString)
         Assert.Contains("HashValue=" & Environment.NewLine, New SPIFileUtility().ToString)
+        Assert.StartsWith("SPIFindData SearchPath=" & Environment.NewLine, New SPIFindData().ToString)
 
         Dim Credentials = New MELRADEXCredentials With {.JobDisplayId = "J", .Credentials = New List(Of MELRADEXCredential) From {
             New MELRADEXCredential With {.AgentReg1 = "agent", .AgentReg2 = "password",
