@@ -368,7 +368,8 @@ Public Class PublisherInfo
                         .ObjectChange = ObjectChange
                         .StatusChange = .StatusChange Or StatusChangeFlags.ObjectChange
                         ObjectChange = Nothing
-                        If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 Then
+                        ' ObjectChangeList shares this flag, so it stays while list items remain.
+                        If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 AndAlso (ObjectChangeList Is Nothing OrElse ObjectChangeList.Count = 0) Then
                             StatusChange = CType((StatusChange And Not StatusChangeFlags.ObjectChange),
                                 StatusChangeFlags)
                         End If
@@ -394,10 +395,11 @@ Public Class PublisherInfo
                         BytesAvail -= Size
                     Next
                     ' Only when every item moved are Me's list and its ObjectChange flag cleared.
-                    ' ObjectChange and ObjectChangeList share that one flag.
+                    ' ObjectChange and ObjectChangeList share that one flag, so it also stays while
+                    ' ObjectChange is still in Me.
                     If LastLoaded = -1 Then
                         Me.ObjectChangeList = Nothing
-                        If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 Then
+                        If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 AndAlso ObjectChange Is Nothing Then
                             StatusChange = CType((StatusChange And Not StatusChangeFlags.ObjectChange), StatusChangeFlags)
                         End If
                     Else
@@ -591,9 +593,9 @@ Public Class PublisherInfo
                     Dim conv As New UTF8Encoding
                     Dim Size As Integer
                     For I As Integer = 0 To UBound(QueuedForRetry)
-                        ' Adding "" makes a Nothing entry count as empty. Each string costs 2 plus
-                        ' its UTF-8 bytes, so "ab" and "é" cost 4 + 4 = 8.
-                        Size = CInt(Size + (2 + conv.GetByteCount((QueuedForRetry(I) + ""))))
+                        ' Adding "" makes a Nothing entry count as empty. Each string costs 8 plus 2
+                        ' plus its UTF-8 bytes, as in ClassSize, so "ab" and "é" cost 12 + 12 = 24.
+                        Size = CInt(Size + (8 + 2 + conv.GetByteCount((QueuedForRetry(I) + ""))))
                     Next
                     If Size < BytesAvail Then
                         .QueuedForRetry = QueuedForRetry
@@ -855,8 +857,7 @@ Public Class PublisherInfo
                 Next
             End If
             If QueuedForRetry IsNot Nothing Then
-                ' Here each string costs 8 plus 2 plus its UTF-8 bytes, while MoveStatus charges
-                ' only the 2 plus the bytes.
+                ' Each string costs 8 plus 2 plus its UTF-8 bytes, as MoveStatus charges it.
                 Ret += 8 * QueuedForRetry.Length
                 For I As Integer = 0 To UBound(QueuedForRetry)
                     Ret = CInt(Ret + (2 + conv.GetByteCount((QueuedForRetry(I) + ""))))

@@ -573,7 +573,7 @@ Imports System.Runtime.Serialization
                 End If
                 If Me.QueuedForRetry IsNot Nothing Then
                     Dim utf As New UTF8Encoding
-                    Dim FullSize As Integer = 0
+                    Dim FullSize As Integer = 8 * Me.QueuedForRetry.Length
                     For i As Integer = 0 To UBound(Me.QueuedForRetry)
                         FullSize += 2 + utf.GetByteCount(If(Me.QueuedForRetry(i), ""))
                     Next
@@ -621,6 +621,9 @@ Imports System.Runtime.Serialization
                         Me.ObjectChangeList = NewList
                     End If
                 End If
+                ' Moved's size was cached above with the header alone, so it is recomputed from
+                ' what it now holds.
+                ._ClassSize = 0
 
             End With
         End If

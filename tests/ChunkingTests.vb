@@ -20,6 +20,7 @@ Public Class ChunkingTests
         Dim First As StatusPackage = Source.MoveStatus(Header + 2 * LockSize + ActionSize + 1)
         Assert.Equal(Flags.Basic Or Flags.LockStatuses Or Flags.FileActionStatuses, First.StatusChange)
         Assert.Equal({"1.txt", "2.txt"}, First.LockStatuses.Select(Function(L) L.FileName))
+        Assert.Equal(Header + 2 * LockSize + ActionSize, First.ClassSize)
         Assert.Single(First.FileActionStatuses)
         Assert.Empty(First.ObjectChangeList)
         Assert.True(Source.ChangesPending)
@@ -53,6 +54,32 @@ Public Class ChunkingTests
         Assert.Null(Moved.JobStatistics)
         Assert.NotNull(Source.JobStatistics)
         Assert.Equal(Flags.None, Source.StatusChange)
+    End Sub
+
+    <Fact>
+    Public Sub RetryQueueIsChargedAsClassSizeCountsIt()
+        Dim Source As New StatusPackage With {.PublisherMachine = "HOST1", .StatusChange = Flags.QueuedForRetry,
+            .QueuedForRetry = Enumerable.Range(1, 10).Select(Function(I) I & ".txt").ToArray}
+        Assert.Null(Source.MoveStatus(Source.ClassSize - 1).QueuedForRetry)
+        Assert.Equal(Flags.QueuedForRetry, Source.StatusChange)
+        Dim Pub As New PublisherInfo With {.StatusChange = Flags.QueuedForRetry, .QueuedForRetry = Source.QueuedForRetry}
+        Assert.Null(Pub.MoveStatus(Pub.ClassSize - 1, New Dictionary(Of Guid, LockStatus), False).QueuedForRetry)
+    End Sub
+
+    <Fact>
+    Public Sub PublisherKeepsTheObjectChangeFlagWhileChangesRemain()
+        Dim Source As New PublisherInfo With {.StatusChange = Flags.ObjectChange, .ObjectChange = New ObjectChange With {.JobName = "c"},
+            .ObjectChangeList = New List(Of ObjectChange) From {New ObjectChange With {.JobName = "one"}, New ObjectChange With {.JobName = "two"}}}
+        Dim Sent As New Dictionary(Of Guid, LockStatus)
+        Assert.NotNull(Source.MoveStatus(Source.ClassSize - 1, Sent, False).ObjectChange)
+        Assert.Equal({"two"}, Source.ObjectChangeList.Select(Function(O) O.JobName))
+        Assert.Equal(Flags.ObjectChange, Source.StatusChange)
+
+        Source.ObjectChange = New ObjectChange With {.JobName = New String("x"c, 500)}
+        Dim Budget As Integer = New PublisherInfo().ClassSize + Source.ObjectChangeList(0).ClassSize + 8 + 1
+        Assert.Equal({"two"}, Source.MoveStatus(Budget, Sent, False).ObjectChangeList.Select(Function(O) O.JobName))
+        Assert.Null(Source.ObjectChangeList)
+        Assert.Equal(Flags.ObjectChange, Source.StatusChange)
     End Sub
 
     Private Shared Function Publisher(ParamArray Locks As LockStatus()) As PublisherInfo
