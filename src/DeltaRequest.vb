@@ -99,7 +99,7 @@ Public Class DeltaRequest
             rv = ActivityCounter.CompareTo(other.ActivityCounter)
             ' The tiebreak needs at least 8 bytes in both Needs arrays. BitConverter.ToInt64 reads
             ' bytes 0 to 7 in machine byte order.
-            If rv = 0 AndAlso NeedsCount > 0 AndAlso other.NeedsCount > 0 AndAlso other.Needs IsNot Nothing Then
+            If rv = 0 AndAlso NeedsCount > 0 AndAlso Needs IsNot Nothing AndAlso other.NeedsCount > 0 AndAlso other.Needs IsNot Nothing Then
                 rv = BitConverter.ToInt64(Needs, 0).CompareTo(BitConverter.ToInt64(other.Needs, 0))
             End If
         End If

@@ -225,15 +225,15 @@ Public Class MELRADEXFindDataMember
       Dim WriteTime As DateTime
       Dim CreateTime As DateTime
       Dim AccessTime As DateTime
-      WriteTime = DateTime.FromFileTime(m_LastWriteTime)
+      WriteTime = DateTime.SpecifyKind(DateTime.FromFileTimeUtc(m_LastWriteTime), DateTimeKind.Local)
       WriteTime = WriteTime.ToUniversalTime
       m_LastWriteTime = WriteTime.ToFileTimeUtc
 
-      CreateTime = DateTime.FromFileTime(m_CreationTime)
+      CreateTime = DateTime.SpecifyKind(DateTime.FromFileTimeUtc(m_CreationTime), DateTimeKind.Local)
       CreateTime = CreateTime.ToUniversalTime
       m_CreationTime = CreateTime.ToFileTimeUtc
 
-      AccessTime = DateTime.FromFileTime(m_LastAccessTime)
+      AccessTime = DateTime.SpecifyKind(DateTime.FromFileTimeUtc(m_LastAccessTime), DateTimeKind.Local)
       AccessTime = AccessTime.ToUniversalTime
       m_LastAccessTime = AccessTime.ToFileTimeUtc
    End Sub
