@@ -38,7 +38,8 @@ Public Class FileDataTests
         Dim Zoned As New MELRADEXFindDataMember(Found(Written, Written, Written), FixZone:=True)
         Assert.Equal({Written - Offset, Written - Offset, Written - Offset}, {Zoned.ftCreationTime, Zoned.ftLastAccessTime, Zoned.ftLastWriteTime})
         Dim Converted As New MELRADEXFindDataMember(New WinAPIs.WIN32_FILE_ATTRIBUTE_DATA With {.ftCreationTime = Written, .ftLastAccessTime = Written, .ftLastWriteTime = Written}, ConvertToUTC:=True, FixZone:=True)
-        Assert.Equal({Written, Written, Written}, {Converted.ftCreationTime, Converted.ftLastAccessTime, Converted.ftLastWriteTime})
+        Dim OffsetThen As Long = TimeZoneInfo.Local.GetUtcOffset(New Date(Date.FromFileTimeUtc(Written).Ticks)).Ticks
+        Assert.Equal({Written - OffsetThen, Written - OffsetThen, Written - OffsetThen}, {Converted.ftCreationTime, Converted.ftLastAccessTime, Converted.ftLastWriteTime})
     End Sub
 
     <Fact>
