@@ -7,10 +7,10 @@ Imports MELRADEXLicenseLib
 
 
 <DataContract>
-<KnownType(GetType(MELRADEXFindData))>
+<KnownType(GetType(SPIFindData))>
 <KnownType(GetType(ServerInfo))>
 <KnownType(GetType(MELRADEXPathRequest))>
-<KnownType(GetType(MELRADEXFileUtility))>
+<KnownType(GetType(SPIFileUtility))>
 <KnownType(GetType(FileBuffer))>
 <KnownType(GetType(MELRADEXVolumeInfoData))>
 <KnownType(GetType(DeltaRequest))>
@@ -183,11 +183,11 @@ Public Class FileTaskRequest
 
     ' Various use FileInfo (stat) possible retrieved
     <DataMember(Order:=32)>
-    Public Property FileUtility As MELRADEXFileUtility
+    Public Property FileUtility As SPIFileUtility
 
     ' Various use file data possible retrieved, original file time stamp, attribute flags, signature bytes, size, etc
     <DataMember(Order:=33)>
-    Public Property FindData As MELRADEXFindData
+    Public Property FindData As SPIFindData
 
     ' Various use server info possible retrieved, Compatibility flags, version, chunk size, etc
     <DataMember(Order:=34)>

@@ -149,7 +149,7 @@ Public Interface IFileIOCallback
     ''' </summary>
     <OperationContract()>
     <ProtoBehavior()>
-    Function CallbackGetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String) As IOServiceStatus
+    Function CallbackGetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String) As StatusServiceStatus
 
     ''' <summary>
     ''' There is no ProtoBehavior here, so credentials travel with the default
@@ -780,7 +780,7 @@ Public Interface IFileIOService
     <OperationContract()>
     <ProtoBehavior()>
     Function GetServiceStatus(JobId As Guid, ProgramType As Integer,
-                              RequestorMachine As String) As IOServiceStatus
+                              RequestorMachine As String) As StatusServiceStatus
 
     ''' <summary>
     ''' Get the progress of the file copies for the requested JobId

@@ -89,7 +89,7 @@ Public Class PublisherInfo
     '=========================================================================================
 
     <DataMember(Order:=27)>
-    Public Property JobStatisticsL As JobStatisticsL
+    Public Property JobStatisticsL As JobStatistics
     <DataMember(Order:=28)>
     Public Property JobKey As Guid
 

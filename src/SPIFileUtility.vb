@@ -88,13 +88,13 @@ Public Class SPIFileUtility
     ''' with other services. Changing a name or an order number breaks exchange with peers built
     ''' from the older class.
     ''' </summary>
-    Private _EventCategory As SPIBase.EventCategory
+    Private _EventCategory As MELRADEXBase.EventCategory
     <System.Runtime.Serialization.DataMember(order:=1)> _
-    Public Property EventCategory() As SPIBase.EventCategory
+    Public Property EventCategory() As MELRADEXBase.EventCategory
         Get
             Return _EventCategory
         End Get
-        Set(ByVal value As SPIBase.EventCategory)
+        Set(ByVal value As MELRADEXBase.EventCategory)
             _EventCategory = value
         End Set
     End Property
@@ -246,7 +246,7 @@ Public Class SPIFileUtility
         ' With no hash, the HashValue part of the output is left empty.
         Dim HashString As String = ""
         If _HashValue IsNot Nothing Then
-            HashString = SPIBase.DisplayHexFromBytes(_HashValue)
+            HashString = MELRADEXBase.DisplayHexFromBytes(_HashValue)
         End If
 
         ' The n0 format groups digits by the current culture without decimals, so an offset of

@@ -56,7 +56,7 @@ Public Class SPIFindData
     ''' deserializing.
     ''' </summary>
     Public Sub New()
-        FindDataMembers = New SPIFindDataMember() {}
+        FindDataMembers = New MELRADEXFindDataMember() {}
     End Sub
 
     Private _RequestType As SPIFindData_Requests
@@ -92,13 +92,13 @@ Public Class SPIFindData
         End Set
     End Property
 
-    Private _SearchPath As SPIPathInfo
+    Private _SearchPath As MELRADEXPathInfo
     <System.Runtime.Serialization.DataMember(order:=4)> _
-    Public Property SearchPath() As SPIPathInfo
+    Public Property SearchPath() As MELRADEXPathInfo
         Get
             Return Me._SearchPath
         End Get
-        Set(ByVal value As SPIPathInfo)
+        Set(ByVal value As MELRADEXPathInfo)
             Me._SearchPath = value
         End Set
     End Property
@@ -136,17 +136,17 @@ Public Class SPIFindData
         End Set
     End Property
 
-    Private _FindDataMembers As SPIFindDataMember()
+    Private _FindDataMembers As MELRADEXFindDataMember()
     ''' <summary>
     ''' IsRequired makes deserialization throw a SerializationException when this element is absent
     ''' from the incoming data.
     ''' </summary>
     <System.Runtime.Serialization.DataMember(order:=8, IsRequired:=True)>
-    Public Property FindDataMembers() As SPIFindDataMember()
+    Public Property FindDataMembers() As MELRADEXFindDataMember()
         Get
             Return Me._FindDataMembers
         End Get
-        Set(ByVal value As SPIFindDataMember())
+        Set(ByVal value As MELRADEXFindDataMember())
             Me._FindDataMembers = value
         End Set
     End Property
@@ -173,13 +173,13 @@ Public Class SPIFindData
         End Set
     End Property
 
-    Private _RequiredPrivileges As SPIEnums.TokenPrivileges
+    Private _RequiredPrivileges As MELRADEXEnums.TokenPrivileges
     <System.Runtime.Serialization.DataMember(order:=11)> _
-    Public Property RequiredPrivileges() As SPIEnums.TokenPrivileges
+    Public Property RequiredPrivileges() As MELRADEXEnums.TokenPrivileges
         Get
             Return Me._RequiredPrivileges
         End Get
-        Set(ByVal value As SPIEnums.TokenPrivileges)
+        Set(ByVal value As MELRADEXEnums.TokenPrivileges)
             Me._RequiredPrivileges = value
         End Set
     End Property
@@ -217,13 +217,13 @@ Public Class SPIFindData
         End Set
     End Property
 
-    Private _FtpProperties As SPIFtpProperties
+    Private _FtpProperties As MELRADEXFtpProperties
     <System.Runtime.Serialization.DataMember(order:=15)> _
-    Public Property FtpProperties() As SPIFtpProperties
+    Public Property FtpProperties() As MELRADEXFtpProperties
         Get
             Return Me._FtpProperties
         End Get
-        Set(ByVal value As SPIFtpProperties)
+        Set(ByVal value As MELRADEXFtpProperties)
             Me._FtpProperties = value
         End Set
     End Property
@@ -394,7 +394,7 @@ Public Class SPIFindData
             End If
             If FindDataMembers IsNot Nothing AndAlso Me.FindDataMembers.Length > 0 Then
                 .Append(Environment.NewLine)
-                For Each fdm As SPIFindDataMember In Me.FindDataMembers
+                For Each fdm As MELRADEXFindDataMember In Me.FindDataMembers
                     .Append(Environment.NewLine)
                     ' Nothing entries in the array are printed as a marker line so the listing
                     ' keeps one line per entry.

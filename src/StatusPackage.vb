@@ -51,7 +51,7 @@ Imports System.Runtime.Serialization
     <DataMember(Order:=17)> Public Property Flags() As StatusPkg_Flags
     <DataMember(Order:=18)> Public Property ClientMachines() As List(Of String)
     <DataMember(Order:=19)> Public Property RuleSetId() As Guid
-    <DataMember(Order:=20)> Public Property JobStatisticsL() As JobStatisticsL
+    <DataMember(Order:=20)> Public Property JobStatisticsL() As JobStatistics
     <DataMember(Order:=21)> Public Property JobKey() As Guid
     <DataMember(Order:=22)> Public Property NumSystemAlerts() As Integer
     ''' <summary>
