@@ -1,8 +1,5 @@
 Imports System.Runtime.Serialization
-Imports MELRADEXFileStorage
-Imports MELRADEXArchAttrFile = ZendaTec.V2ArchAttrFile
 Imports MELRADEXStdEnumLib
-Imports MFTOptions = ZendaTec.v2MasterFileTable.MFTOptions
 
 ''' <summary>
 ''' Members marked DataMember cross the serializer in their Order; members without it are lost on

@@ -2,9 +2,6 @@ Imports MELRADEXStdBaseLib
 Imports MELRADEXStdEnumLib
 Imports System.Runtime.Serialization
 
-Imports UInt64 = System.UInt64
-Imports Int64 = System.Int64
-
 
 <DataContract()>
 Public Class JobGroupStatus

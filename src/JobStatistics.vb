@@ -1,9 +1,6 @@
 Imports System.Runtime.Serialization
 Imports MELRADEXStdBaseLib.MELRADEXBase
 
-Imports UInt64 = System.UInt64
-Imports Int64 = System.Int64
-
 
 ''' <summary>
 ''' Counters for one job. Byte and journal totals are Long; the file, folder, queue and alert counts
