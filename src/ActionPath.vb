@@ -217,7 +217,7 @@ Public Class ActionPath
       IndentString = ""
       ' Zero or a negative indent gives no leading spaces.
       If Indent > 0 Then
-         IndentString = New String(CChar(" "), Indent)
+         IndentString = New String(" "c, Indent)
       End If
 
       With sb
@@ -390,24 +390,19 @@ Public Class ActionPath
    ''' RootIndex and FRN are serialized but are still overwritten here from the source.
    ''' </summary>
    Public Sub MergeUnSerializedMembers(ByVal SourceActnPath As ActionPath)
-      Dim OtherActnPath As ActionPath
-
-      OtherActnPath = SourceActnPath
-      DestinationTypeFlag = OtherActnPath.DestinationTypeFlag
-      FileHistFlags = OtherActnPath.FileHistFlags
-      RootIndex = OtherActnPath.RootIndex
+      DestinationTypeFlag = SourceActnPath.DestinationTypeFlag
+      FileHistFlags = SourceActnPath.FileHistFlags
+      RootIndex = SourceActnPath.RootIndex
       ' Writes the field directly. The source value is already upper-case (or the "" default), so
       ' the setter's conversion is not needed.
-      _VolumeKey = OtherActnPath.VolumeKey
-      USN = OtherActnPath.USN
-      USNDate = OtherActnPath.USNDate
-      FRN = OtherActnPath.FRN
+      _VolumeKey = SourceActnPath.VolumeKey
+      USN = SourceActnPath.USN
+      USNDate = SourceActnPath.USNDate
+      FRN = SourceActnPath.FRN
 
       ' A history row already held here is kept; the source's row is taken only when none is
       ' present.
-      If FileHistoryRow Is Nothing Then FileHistoryRow = OtherActnPath.FileHistoryRow
-
-      OtherActnPath = Nothing
+      If FileHistoryRow Is Nothing Then FileHistoryRow = SourceActnPath.FileHistoryRow
    End Sub
 
 End Class

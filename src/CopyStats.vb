@@ -51,7 +51,7 @@ Imports System.Text
         Dim Prefix As String = ""
         ' New String throws for a negative count, so an Indent of zero or below gives no prefix.
         If Indent > 0 Then
-            Prefix = New String(CType(" ", Char), Indent)
+            Prefix = New String(" "c, Indent)
         End If
         Dim sb As New Text.StringBuilder(512)
         With sb

@@ -30,17 +30,13 @@ Public Structure FRN
         ' For ReFS, FRN is a UInt128 formatted as hexadecimal, using the format:
         '                        000001BA BB97BA74 000E7A23 6728B681
         '                        0000     03C0490A9C00B609 0001E75A53DA4259
-        Dim Ret As String
-
         ' Only FRN1 is printed, padded to 16 digits: FRN1 = 0x1A gives "FRN=0x000000000000001a".
         If FRN2 = 0 Then
-            Ret = String.Format("FRN=0x{0:x16}", FRN1)
-            Return Ret
+            Return String.Format("FRN=0x{0:x16}", FRN1)
         Else
             ' FRN1 is unpadded and FRN2 is padded to 16 digits: FRN1 = 1, FRN2 = 0x2A gives
             ' "FRN=0x1000000000000002a".
-            Ret = String.Format("FRN=0x{0:x}{1:x16}", FRN1, FRN2)
-            Return Ret
+            Return String.Format("FRN=0x{0:x}{1:x16}", FRN1, FRN2)
         End If
     End Function
 

@@ -605,7 +605,7 @@ Public Class FileTaskRequest
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Overrides Function ToString() As String
-        Return ToString(CType(0, LogDetailLevels))
+        Return ToString(LogDetailLevels.None)
     End Function
     ''' <summary>
     ''' Used to create an string that represents this FileRequest object

@@ -112,11 +112,7 @@ Public Class FileVersion
     ''' source.
     ''' </summary>
     Public Function Clone() As FileVersion
-        Dim NewClone As FileVersion
-
-        NewClone = CType(MemberwiseClone(), FileVersion)
-
-        Return NewClone
+        Return DirectCast(MemberwiseClone(), FileVersion)
     End Function
 
 End Class

@@ -557,11 +557,11 @@ Public Class SubscribeRequest
     Public Function Clone() As SubscribeRequest
         ' MemberwiseClone is shallow and returns Object. The Guid and enum fields are copied, and
         ' the string references are shared.
-        Dim ret = MyBase.MemberwiseClone
+        Dim ret = DirectCast(MyBase.MemberwiseClone, SubscribeRequest)
         ' A fresh Guid is assigned, so replies to the clone cannot match the original's RequestId.
         ' JobId and RequestorJobId are kept.
-        CType(ret, SubscribeRequest).RequestId = Guid.NewGuid
-        Return CType(ret, SubscribeRequest)
+        ret.RequestId = Guid.NewGuid
+        Return ret
     End Function
 End Class
 

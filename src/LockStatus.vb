@@ -56,13 +56,9 @@ Public Class LockStatus
 
         ' Added 5/16/2024 v 10.0.0.0
 
-        Dim Copy As LockStatus
-
         ' This is a shallow copy. BlockedUsers, LockTestNode and the cached m_ClassSize are shared
         ' with or copied from the original as they stand.
-        Copy = MemberwiseClone()
-
-        Return Copy
+        Return DirectCast(MemberwiseClone(), LockStatus)
 
     End Function
 

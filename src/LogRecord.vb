@@ -93,13 +93,9 @@ Public Class LogRecord
 
         ' Added 5/16/2024 v 10.0.0.0
 
-        Dim Copy As LogRecord
-
         ' This is a shallow copy, but every field is a value type or an immutable string, so no
         ' state is shared that can change later.
-        Copy = MemberwiseClone()
-
-        Return Copy
+        Return DirectCast(MemberwiseClone(), LogRecord)
 
     End Function
 

@@ -152,13 +152,13 @@ Public Class MELRADEXSecurityDescriptor
             ' destination has one, or when both SID strings are equal. A source owner with no
             ' destination owner, or with a different one, keeps the bit set.
             If (SourceSD.Owner Is Nothing) AndAlso (SDToCompare.Owner Is Nothing) Then
-                Me.SecInfo = CType(Me.SecInfo And (Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION), SECURITY_INFORMATION)
+                Me.SecInfo = Me.SecInfo And Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
             ElseIf (SourceSD.Owner Is Nothing) Then
                 ' if Source Owner is Nothing, don’t compare owner.
-                Me.SecInfo = CType(Me.SecInfo And (Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION), SECURITY_INFORMATION)
+                Me.SecInfo = Me.SecInfo And Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
             ElseIf (SourceSD.Owner IsNot Nothing) AndAlso (SDToCompare.Owner IsNot Nothing) AndAlso (SourceSD.Owner.Value = SDToCompare.Owner.Value) Then
                 ' Owners are the same, don’t need to set owner.
-                Me.SecInfo = CType(Me.SecInfo And (Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION), SECURITY_INFORMATION)
+                Me.SecInfo = Me.SecInfo And Not SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION
             Else
                 ' Owners do NOT match, set the owner(don’t clear the owner bit so we can set it during RESTORE).
             End If
@@ -170,7 +170,7 @@ Public Class MELRADEXSecurityDescriptor
             ' just one side keeps the bit set.
             If CompareACL(pACL1:=SourceSD.DiscretionaryAcl, pACL2:=SDToCompare.DiscretionaryAcl) Then
                 ' Same, clear the flag so we don’t bother setting it.
-                Me.SecInfo = CType(Me.SecInfo And (Not SECURITY_INFORMATION.DACL_SECURITY_INFORMATION), SECURITY_INFORMATION)
+                Me.SecInfo = Me.SecInfo And Not SECURITY_INFORMATION.DACL_SECURITY_INFORMATION
             Else
                 ' Not the same, don’t turn off the flag, we will need to set this.
             End If
@@ -181,7 +181,7 @@ Public Class MELRADEXSecurityDescriptor
             ' Same rule as the DACL: both missing counts as equal, one missing does not.
             If CompareACL(pACL1:=SourceSD.SystemAcl, pACL2:=SDToCompare.SystemAcl) Then
                 ' Same, clear the flag so we don’t bother setting it.
-                Me.SecInfo = CType(Me.SecInfo And (Not SECURITY_INFORMATION.SACL_SECURITY_INFORMATION), SECURITY_INFORMATION)
+                Me.SecInfo = Me.SecInfo And Not SECURITY_INFORMATION.SACL_SECURITY_INFORMATION
             Else
                 ' Not the same, don’t turn off the flag, we will need to set this.
             End If

@@ -295,8 +295,7 @@ Public Class PublisherInfo
                 .StatusChange = StatusChangeFlags.None
                 If (StatusChange And StatusChangeFlags.Basic) <> 0 Then
                     .StatusChange = StatusChangeFlags.Basic
-                    StatusChange = CType((StatusChange And Not StatusChangeFlags.Basic),
-                        StatusChangeFlags)
+                    StatusChange = StatusChange And Not StatusChangeFlags.Basic
                 End If
                 .DBConnectInfo = Nothing
                 .FileActionStatuses = Nothing
@@ -343,10 +342,9 @@ Public Class PublisherInfo
                         ' A section is moved whenever its data is present, even if Me's flag for
                         ' it was not set. The copy always gets the flag.
                         If (StatusChange And StatusChangeFlags.DBConnectInfo) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.DBConnectInfo),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.DBConnectInfo
                         End If
-                        BytesAvail = CInt(BytesAvail - Size)
+                        BytesAvail -= Size
                     End If
                 End If
 
@@ -370,8 +368,7 @@ Public Class PublisherInfo
                         ObjectChange = Nothing
                         ' ObjectChangeList shares this flag, so it stays while list items remain.
                         If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 AndAlso (ObjectChangeList Is Nothing OrElse ObjectChangeList.Count = 0) Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.ObjectChange),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.ObjectChange
                         End If
                         BytesAvail -= Size
                     End If
@@ -400,7 +397,7 @@ Public Class PublisherInfo
                     If LastLoaded = -1 Then
                         Me.ObjectChangeList = Nothing
                         If (StatusChange And StatusChangeFlags.ObjectChange) <> 0 AndAlso ObjectChange Is Nothing Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.ObjectChange), StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.ObjectChange
                         End If
                     Else
                         Dim NewList As New List(Of ObjectChange)
@@ -417,8 +414,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.JobStatistics
                         JobStatistics = Nothing
                         If (StatusChange And StatusChangeFlags.JobStatistics) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.JobStatistics),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.JobStatistics
                         End If
                         BytesAvail -= Size
                     End If
@@ -430,8 +426,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.JobStatisticsL
                         JobStatisticsL = Nothing
                         If (StatusChange And StatusChangeFlags.JobStatisticsL) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.JobStatisticsL),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.JobStatisticsL
                         End If
                         BytesAvail -= Size
                     End If
@@ -443,8 +438,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.JobStatus
                         JobStatus = Nothing
                         If (StatusChange And StatusChangeFlags.JobStatus) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.JobStatus),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.JobStatus
                         End If
                         BytesAvail -= Size
                     End If
@@ -456,8 +450,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.RelationStatistics
                         RelationStatistics = Nothing
                         If (StatusChange And StatusChangeFlags.RelationStatistics) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.RelationStatistics),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.RelationStatistics
                         End If
                         BytesAvail -= Size
                     End If
@@ -465,13 +458,13 @@ Public Class PublisherInfo
                 ' Locks are sent as changes against LockStatusSent, and only when Me still has the
                 ' LockStatuses flag set.
                 If LockStatusList IsNot Nothing AndAlso (StatusChange And StatusChangeFlags.LockStatuses) <> 0 Then
-                    Dim NewLockStatues As New List(Of LockStatus)
+                    Dim NewLockStatuses As New List(Of LockStatus)
                     'Add a blank to clear locks
                     If (StatusChange And StatusChangeFlags.Refresh) <> 0 Then
                         LockStatusSent.Clear()
                         Dim NewLockStatus As New LockStatus
                         NewLockStatus.LockId = Guid.Empty
-                        NewLockStatues.Add(NewLockStatus)
+                        NewLockStatuses.Add(NewLockStatus)
                         BytesAvail -= (NewLockStatus.ClassSize + 8)
                     End If
                     Dim OverFlow As Boolean = False
@@ -490,8 +483,8 @@ Public Class PublisherInfo
                             OverFlow = True
                             Exit For
                         End If
-                        NewLockStatues.Add(NewLockStatus)
-                        BytesAvail = CInt(BytesAvail - Size)
+                        NewLockStatuses.Add(NewLockStatus)
+                        BytesAvail -= Size
                         LockStatusSent.Remove(Lock.LockId)
                     Next
                     For Each NewLock As LockStatus In LockStatusList.Values
@@ -506,8 +499,8 @@ Public Class PublisherInfo
                                     Exit For
                                 End If
                                 Dim ToSend As LockStatus = NewLock.Clone
-                                NewLockStatues.Add(ToSend)
-                                BytesAvail = CInt(BytesAvail - Size)
+                                NewLockStatuses.Add(ToSend)
+                                BytesAvail -= Size
                                 ' The sent record keeps its own clone, so later changes to the
                                 ' live lock are still detected.
                                 LockStatusSent(ToSend.LockId) = ToSend
@@ -524,22 +517,21 @@ Public Class PublisherInfo
                                     Exit For
                                 End If
                                 Dim ToSend As LockStatus = NewLock.Clone
-                                NewLockStatues.Add(ToSend)
-                                BytesAvail = CInt(BytesAvail - Size)
+                                NewLockStatuses.Add(ToSend)
+                                BytesAvail -= Size
                                 LockStatusSent.Add(ToSend.LockId, ToSend)
                             End If
                         End If
                     Next
-                    If NewLockStatues.Count > 0 Then
+                    If NewLockStatuses.Count > 0 Then
                         .StatusChange = .StatusChange Or StatusChangeFlags.LockStatuses
-                        BytesAvail = CInt(BytesAvail - ClassSize)
-                        .LockStatuses = NewLockStatues.ToArray
+                        BytesAvail -= ClassSize
+                        .LockStatuses = NewLockStatuses.ToArray
                     End If
                     ' On overflow the flag stays set in Me. The next call resumes, because
                     ' LockStatusSent holds only what was actually sent.
                     If Not OverFlow Then
-                        StatusChange = CType((StatusChange And Not StatusChangeFlags.LockStatuses),
-                            StatusChangeFlags)
+                        StatusChange = StatusChange And Not StatusChangeFlags.LockStatuses
                     End If
                 End If
 
@@ -561,8 +553,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.FileActionStatuses
                         FileActionStatuses = Nothing
                         If (StatusChange And StatusChangeFlags.FileActionStatuses) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.FileActionStatuses),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.FileActionStatuses
                         End If
                         BytesAvail -= Size
                     End If
@@ -580,8 +571,7 @@ Public Class PublisherInfo
                         .StatusChange = .StatusChange Or StatusChangeFlags.PendingActions
                         PendingActions = Nothing
                         If (StatusChange And StatusChangeFlags.PendingActions) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.PendingActions),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.PendingActions
                         End If
                         BytesAvail -= Size
                     End If
@@ -595,15 +585,14 @@ Public Class PublisherInfo
                     For I As Integer = 0 To UBound(QueuedForRetry)
                         ' Adding "" makes a Nothing entry count as empty. Each string costs 8 plus 2
                         ' plus its UTF-8 bytes, as in ClassSize, so "ab" and "é" cost 12 + 12 = 24.
-                        Size = CInt(Size + (8 + 2 + conv.GetByteCount((QueuedForRetry(I) + ""))))
+                        Size += 8 + 2 + conv.GetByteCount(QueuedForRetry(I) + "")
                     Next
                     If Size < BytesAvail Then
                         .QueuedForRetry = QueuedForRetry
                         .StatusChange = .StatusChange Or StatusChangeFlags.QueuedForRetry
                         QueuedForRetry = Nothing
                         If (StatusChange And StatusChangeFlags.QueuedForRetry) <> 0 Then
-                            StatusChange = CType((StatusChange And Not StatusChangeFlags.QueuedForRetry),
-                                StatusChangeFlags)
+                            StatusChange = StatusChange And Not StatusChangeFlags.QueuedForRetry
                         End If
                         BytesAvail -= Size
                     End If
@@ -860,7 +849,7 @@ Public Class PublisherInfo
                 ' Each string costs 8 plus 2 plus its UTF-8 bytes, as MoveStatus charges it.
                 Ret += 8 * QueuedForRetry.Length
                 For I As Integer = 0 To UBound(QueuedForRetry)
-                    Ret = CInt(Ret + (2 + conv.GetByteCount((QueuedForRetry(I) + ""))))
+                    Ret += 2 + conv.GetByteCount(QueuedForRetry(I) + "")
                 Next
             End If
             If LockStatuses IsNot Nothing Then

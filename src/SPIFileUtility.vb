@@ -169,14 +169,14 @@ Public Class SPIFileUtility
         End Set
     End Property
 
-    Private _LastWriteTIme As Long
+    Private _LastWriteTime As Long
     <System.Runtime.Serialization.DataMember(order:=8)> _
     Public Property LastWriteTIme() As Long
         Get
-            Return _LastWriteTIme
+            Return _LastWriteTime
         End Get
         Set(ByVal value As Long)
-            _LastWriteTIme = value
+            _LastWriteTime = value
         End Set
     End Property
 
