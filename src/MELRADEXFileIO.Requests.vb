@@ -315,9 +315,9 @@ Public Class RequestTrace
     ''' assigning one on the copy leaves the original unchanged. Only RequestId differs.
     ''' </summary>
     Public Function Clone() As RequestTrace
-        Dim P As RequestTrace = DirectCast(Me.MemberwiseClone, RequestTrace)
-        P.RequestId = Guid.NewGuid
-        Return P
+        Dim Copy As RequestTrace = DirectCast(Me.MemberwiseClone, RequestTrace)
+        Copy.RequestId = Guid.NewGuid
+        Return Copy
     End Function
 
 #End Region '# Public Properties

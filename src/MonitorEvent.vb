@@ -429,23 +429,23 @@ Public Class MonitorEvent
     ''' </summary>
     Public Function Clone(ByVal RelationId As Integer, ByVal RootIndex As Integer, ByVal Subfolder As String, _
                           ByVal RuleIndex As Integer) As MonitorEvent
-        Dim ME1 As MonitorEvent = Clone()
+        Dim Copy As MonitorEvent = Clone()
 
-        ME1.RelationId = RelationId
-        ME1.RootIndex = RootIndex
-        ME1.Subfolder = Subfolder
-        ME1.RuleIndex = RuleIndex
+        Copy.RelationId = RelationId
+        Copy.RootIndex = RootIndex
+        Copy.Subfolder = Subfolder
+        Copy.RuleIndex = RuleIndex
 
-        Return ME1
+        Return Copy
     End Function
 
     Public Function Clone() As MonitorEvent
         ' MemberwiseClone is shallow. Only FRN, Security and MELRADEXEx are replaced below.
         ' ArchiveSecurity stays the same array in both events, so changing its bytes affects
         ' both.
-        Dim ME1 As MonitorEvent = DirectCast(MemberwiseClone(), MonitorEvent)
+        Dim Copy As MonitorEvent = DirectCast(MemberwiseClone(), MonitorEvent)
 
-        With ME1
+        With Copy
             ' This builds a new FRN from FRN1 and FRN2, so changing the copy's FRN does not
             ' alter the source event.
             .FRN = New FRN() With {
@@ -466,7 +466,7 @@ Public Class MonitorEvent
             End If
         End With
 
-        Return ME1
+        Return Copy
     End Function
 
     Private _ClassSize As Integer

@@ -163,9 +163,9 @@ Public Class MonitorRule
     Public Function Clone() As MonitorRule
         ' MemberwiseClone copies RuleNumber, Flags and both attribute values. The two arrays
         ' are then rebuilt below so the copy shares neither array nor their elements.
-        Dim RI2 As MonitorRule = DirectCast(MemberwiseClone(), MonitorRule)
+        Dim Copy As MonitorRule = DirectCast(MemberwiseClone(), MonitorRule)
 
-        With RI2
+        With Copy
             If Me.FileMasks IsNot Nothing Then
                 ' The new array has the same length as the source. An empty source array gives
                 ' an empty copy.
@@ -182,7 +182,7 @@ Public Class MonitorRule
             End If
         End With
 
-        Return RI2
+        Return Copy
     End Function
 
     <DataContract()> _

@@ -607,8 +607,8 @@ Public Class PublisherInfo
     End Function
 
     Public Overrides Function ToString() As String
-        Dim Sw As New StringBuilder(2048)
-        With Sw
+        Dim sb As New StringBuilder(2048)
+        With sb
             .Append("PublisherInfo ")
             .AppendFormat("PublisherType={0}, PublisherDetailLevel={1}", PublisherType.ToString, PublisherDetailLevel.ToString)
             .Append(Environment.NewLine)
@@ -776,7 +776,7 @@ Public Class PublisherInfo
                 Next
             End If
         End With
-        Return Sw.ToString
+        Return sb.ToString
     End Function
 
     ''' <summary>
